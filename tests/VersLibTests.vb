@@ -35,12 +35,6 @@ Public Class VersLibTests
         Assert.Equal("NX 11", vl.GetCRMainVersion("NX 11"))
         Assert.Equal("NX 12.0", vl.GetCRMainVersion("NX 12.0.2"))
         Assert.Equal("NX 12.0", vl.GetCRMainVersion("NX 1500"))
-    End Sub
-
-    <Fact>
-    Public Sub LogmsgCarriesTheTitleAndATab()
-        Environment.SetEnvironmentVariable("UGII_BASE_DIR", Install("NX 12.0"))
-        Dim vl = NewLib()
         Assert.Equal("NX", vl.GetCRMainVersion("NX"))
         Assert.Equal({"NXVersions" & vbTab & "GetCRMainVersion" & vbTab & "Cannot read CR Version from ""NX"""}, logs)
     End Sub
