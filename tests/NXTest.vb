@@ -63,6 +63,14 @@ Public MustInherit Class NXTest
         Return Path.GetDirectoryName(nxbin)
     End Function
     ''' <summary>
+    ''' Installs each release in tmp and registers it under HKLM\SOFTWARE\Siemens.
+    ''' </summary>
+    Protected Sub RegisterInstalls(ByVal ParamArray names() As String)
+        For Each name In names
+            RegValue("SOFTWARE\Siemens\" & name, "UGII_BASE_DIR", Install(name))
+        Next
+    End Sub
+    ''' <summary>
     ''' Writes HKLM\keypath\name. Mono keeps key folders in lower case, so each folder gets a link
     ''' under its Windows spelling as well, which VersLib's look-ups need. Lower-case names get none,
     ''' so they are listed once.
