@@ -19,10 +19,10 @@ Public MustInherit Class NXTest
     Protected tmp As String
     Protected logs As New List(Of String)
     ''' <summary>
-    ''' Mono reads MONO_REGISTRY_PATH once, at the first registry call of the run.
+    ''' Mono reads MONO_REGISTRY_PATH once, at the first registry call of the run, so each run has its own.
     ''' </summary>
     Shared Sub New()
-        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "nxversions-registry"))
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()))
     End Sub
     Public Sub New()
         For Each v In vars
