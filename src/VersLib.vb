@@ -229,7 +229,7 @@ Public Class VersLib
                 End If
                 ' Falls back to INSTALLDIR when the UGII_BASE_DIR value is missing or empty.
                 If nx = "" Then
-                    nx = CStr(rknxbin.GetValue(vinst)).TrimEnd("\")
+                    nx = CStr(rknxbin.GetValue(vinst, "")).TrimEnd("\")
                 End If
                 rx = knames(i)
                 lNXTypSol.Add(New KeyValuePair(Of String, String)(rx, nx))
@@ -250,7 +250,7 @@ Public Class VersLib
             If Directory.Exists(lNXTypSol(i).Value) = False Then Continue For
             sw = Path.Combine(lNXTypSol(i).Value, key)
             If Directory.Exists(sw) AndAlso File.Exists(Path.Combine(sw, rk)) Then
-                ReadNXVersionsFromRegistry.Add(lNXTypSol(i).Key, lNXTypSol(i).Value)
+                ReadNXVersionsFromRegistry.Item(lNXTypSol(i).Key) = lNXTypSol(i).Value
             End If
         Next
     End Function

@@ -14,6 +14,9 @@ Public Class InstallTests
         RegValue("SOFTWARE\Siemens\NX 2306", "INSTALLDIR", nx2306)
         RegValue("SOFTWARE\Siemens\NX 12.0", "UGII_BASE_DIR", nx12)
         RegValue("SOFTWARE\Siemens\NX 1953", "UGII_BASE_DIR", Install("NX1953", bare:=True))
+        ' The same release under both keys, and a key with neither directory value.
+        RegValue("SOFTWARE\Unigraphics Solutions\NX\12.0", "UGII_BASE_DIR", nx12)
+        RegValue("SOFTWARE\Siemens\NX 1980", "UGII_LANG", "english")
         Dim vl = NewLib()
         Assert.Equal({"NX 11.0", "NX 12.0", "NX 1847.0", "NX 2306"}, vl.NXVersions)
         Assert.Equal({nx11, nx12, nx1847, nx2306}, vl.NXInstallDirs)
