@@ -509,8 +509,8 @@ Public Class VersLib
         If vmatch.Success Then
             'remove NX from pname
             pname = vmatch.Value
-            ' Removing "NX" and "V" makes both "NX 12.0" and "NXV3.0" parse as plain numbers.
-            pmatch = pname.Replace("NX", "").Replace("V", "").Trim
+            ' Keeping digits and dots makes "NX 12.0", "NXV3.0" and "Refile Part V10.0" plain numbers.
+            pmatch = ReadDigitsAndDots(pname)
             If Single.TryParse(pmatch, NumberStyles.Any, nxci, fversion) Then
                 'truncate point position
                 If fversion > 12 Then fversion = Math.Truncate(fversion)

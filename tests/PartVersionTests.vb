@@ -36,6 +36,8 @@ Public Class PartVersionTests
     <Fact>
     Public Sub TheSaveNearestBeforeTheWriteTimeIsChosen()
         Assert.Equal(12.0F, WithLastModified(7, Save(8, "10:30", "NX 1847.1"), Save(7, "10:04", "NX 12.0.1"), Save(6, "09:00", "Unigraphics V18")))
+        ' A Refile Part name gives its number.
+        Assert.Equal(10.0F, WithLastModified(7, Save(8, "10:30", "NX 1847.1"), Save(7, "10:04", "Refile Part V10.0")))
     End Sub
 
     <Fact>
