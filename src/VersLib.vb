@@ -690,6 +690,7 @@ Public Class VersLib
             End If
         Loop
         s.Close()
+        inspproc.Dispose()
         ' SingleFromName applies the program-name regex first, so any extra words after the colon
         ' are dropped.
         pversion = SingleFromName(lineval)
