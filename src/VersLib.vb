@@ -430,7 +430,7 @@ Public Class VersLib
         lmodly = -1
         tag = 0
         Try
-            tag = CType(prt, NXOpen.TaggedObject).Tag
+            tag = prt.Tag
         Catch ex As Exception
             Write2Log(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & ex.Message & vbNewLine & "Error reading Part Tag.", True)
         End Try
@@ -532,9 +532,7 @@ Public Class VersLib
         If TypeOf tobj Is BasePart Then
             Try
                 Dim bp As BasePart = CType(tobj, BasePart)
-                Dim testv As String
-                testv = bp.Leaf
-                If testv.Length > 0 Then Return ObjectStatus.Alive
+                If bp.Leaf.Length > 0 Then Return ObjectStatus.Alive
             Catch ex As Exception
                 IsAlive = ObjectStatus.None
             End Try
@@ -544,9 +542,7 @@ Public Class VersLib
                 Return ObjectStatus.None
             End If
             Try
-                Dim ostat As ObjectStatus
-                ostat = ufs.Obj.AskStatus(tobj.Tag)
-                IsAlive = ostat
+                IsAlive = ufs.Obj.AskStatus(tobj.Tag)
             Catch ex As NXOpen.NXException
                 If ex.ErrorCode = 3615013 Then
                     '3615013 - operation only allowed on input alive object
@@ -669,7 +665,6 @@ Public Class VersLib
             Write2Log(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "No UGInspect given to determine Part Version.", True)
             Return -1
         End If
-        Dim pversion As Single
         Dim lineval As String
         Dim outline As String
         Dim inspproc As New System.Diagnostics.Process()
@@ -693,8 +688,7 @@ Public Class VersLib
         inspproc.Dispose()
         ' SingleFromName applies the program-name regex first, so any extra words after the colon
         ' are dropped.
-        pversion = SingleFromName(lineval)
-        Return pversion
+        Return SingleFromName(lineval)
     End Function
     ''' <summary>
     ''' Looks for ug_inspect.exe in the given folder or in the refreshed root directory. It returns
