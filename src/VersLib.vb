@@ -428,13 +428,13 @@ Public Class VersLib
             saveversions(i) = hinfo(i).Version
         Next
         lmodly = -1
-        tag = 0
+        tag = NXOpen.Tag.Null
         Try
             tag = prt.Tag
         Catch ex As Exception
             Write2Log(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & ex.Message & vbNewLine & "Error reading Part Tag.", True)
         End Try
-        If ufs IsNot Nothing AndAlso tag <> 0 Then
+        If ufs IsNot Nothing AndAlso tag <> NXOpen.Tag.Null Then
             Try
                 ufs.Part.AskLastModifiedVersion(tag, lmodly)
             Catch ex As Exception
