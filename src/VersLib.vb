@@ -507,7 +507,6 @@ Public Class VersLib
         Dim fversion As Single = -1
         Dim vmatch As Match = _versre.Match(hevent.Program)
         If vmatch.Success Then
-            'remove NX from pname
             pname = vmatch.Value
             ' Keeping digits and dots makes "NX 12.0", "NXV3.0" and "Refile Part V10.0" plain numbers.
             pmatch = ReadDigitsAndDots(pname)
