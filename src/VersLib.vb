@@ -151,10 +151,10 @@ Public Class VersLib
         End Function
     End Class
     Private Function ReadNXVersionsFromRegistry() As Dictionary(Of String, String)
-        Dim rkbs, sw, nx, rx, nxi, key, rk, vbase, vinst As String
+        Dim rkbs, sw, nx, rx, nxi, nxbin, ugraf, vbase, vinst As String
         Dim knames() As String
         Dim k As RegistryKey = Nothing
-        Dim lNXTypSol As List(Of KeyValuePair(Of String, String))
+        Dim lnxdirs As List(Of KeyValuePair(Of String, String))
         Try
             ' Always reads the 64-bit view, so the same keys are found whether the host process is
             ' 32-bit or 64-bit.
@@ -175,7 +175,7 @@ Public Class VersLib
         knames = rksw.GetSubKeyNames
         rx = ""
         nx = ""
-        lNXTypSol = New List(Of KeyValuePair(Of String, String))
+        lnxdirs = New List(Of KeyValuePair(Of String, String))
         sw = "Unigraphics Solutions"
         vbase = "UGII_BASE_DIR"
         vinst = "INSTALLDIR"
@@ -205,7 +205,7 @@ Public Class VersLib
                         r = SingleFromName(Path.GetFileName(nx))
                     End If
                     rx = ts & " " & r.ToString("F1", nxci)
-                    lNXTypSol.Add(New KeyValuePair(Of String, String)(rx, nx))
+                    lnxdirs.Add(New KeyValuePair(Of String, String)(rx, nx))
                     rknxbin.Close()
                 Next
                 rknx.Close()
@@ -232,7 +232,7 @@ Public Class VersLib
                     nx = CStr(rknxbin.GetValue(vinst, "")).TrimEnd("\")
                 End If
                 rx = knames(i)
-                lNXTypSol.Add(New KeyValuePair(Of String, String)(rx, nx))
+                lnxdirs.Add(New KeyValuePair(Of String, String)(rx, nx))
                 rknxbin.Close()
             Next
             rknxi.Close()
@@ -241,16 +241,16 @@ Public Class VersLib
         k.Close()
         ' Sorting ascending here puts the keys in ascending order in the result, and both
         ' GetCRMainVersion and the constructor arrays rely on that order.
-        lNXTypSol.Sort(New DirectoryComparer)
+        lnxdirs.Sort(New DirectoryComparer)
         ReadNXVersionsFromRegistry = New Dictionary(Of String, String)
-        key = "NXBIN"
+        nxbin = "NXBIN"
         sw = ""
-        rk = "ugraf.exe"
-        For i As Integer = 0 To lNXTypSol.Count - 1
-            If Directory.Exists(lNXTypSol(i).Value) = False Then Continue For
-            sw = Path.Combine(lNXTypSol(i).Value, key)
-            If Directory.Exists(sw) AndAlso File.Exists(Path.Combine(sw, rk)) Then
-                ReadNXVersionsFromRegistry.Item(lNXTypSol(i).Key) = lNXTypSol(i).Value
+        ugraf = "ugraf.exe"
+        For i As Integer = 0 To lnxdirs.Count - 1
+            If Directory.Exists(lnxdirs(i).Value) = False Then Continue For
+            sw = Path.Combine(lnxdirs(i).Value, nxbin)
+            If Directory.Exists(sw) AndAlso File.Exists(Path.Combine(sw, ugraf)) Then
+                ReadNXVersionsFromRegistry.Item(lnxdirs(i).Key) = lnxdirs(i).Value
             End If
         Next
     End Function
@@ -613,7 +613,7 @@ Public Class VersLib
         If ldir IsNot Nothing AndAlso Directory.Exists(ldir) AndAlso lsaves.Contains(ldir) = False Then lsaves.Add(ldir)
         ldir = Environment.GetEnvironmentVariable("ProgramFiles(x86)")
         If ldir IsNot Nothing AndAlso Directory.Exists(ldir) AndAlso lsaves.Contains(ldir) = False Then lsaves.Add(ldir)
-        Dim rk As String = "ugraf.exe"
+        Dim ugraf As String = "ugraf.exe"
         Dim sn, snx As String
         Dim dirs() As String
         Dim ndirs As List(Of KeyValuePair(Of String, String))
@@ -634,7 +634,7 @@ Public Class VersLib
                 For j As Integer = ndirs.Count - 1 To 0 Step -1
                     snx = ndirs(j).Key
                     GetRootDir = Path.Combine(snx, nxbin)
-                    If GetRootDir IsNot Nothing AndAlso Directory.Exists(GetRootDir) AndAlso File.Exists(Path.Combine(GetRootDir, rk)) Then
+                    If GetRootDir IsNot Nothing AndAlso Directory.Exists(GetRootDir) AndAlso File.Exists(Path.Combine(GetRootDir, ugraf)) Then
                         Return GetRootDir
                     End If
                 Next
