@@ -373,52 +373,52 @@ Public Class VersLib
             Write2Log(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Part is not alive anymore.", True)
             Return -2
         End If
-        ' Without ufs only a message is logged. lmodly then stays -1, so the timestamp path or
+        ' Without ufs only a message is logged. lmodver then stays -1, so the timestamp path or
         ' ug_inspect decides the result.
         If ufs Is Nothing Then
             Write2Log(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "No UFSession available, cannot evaluate LastModifiedVersion.", True)
         End If
-        Dim ga, fa As System.TimeSpan
+        Dim mingap, gap As System.TimeSpan
         Dim texecut As DateTime
         Dim tdchange As TimeSpan
         Dim hinfo = prt.GetHistoryInformation
         ' This file time is the reference for every history timestamp in the loop below.
         Dim tsave As DateTime = File.GetLastWriteTime(prt.FullPath)
         Dim vsave As Integer = -1
-        fa = System.TimeSpan.MinValue
+        gap = System.TimeSpan.MinValue
         Dim tavailable As DateTime()
-        Dim lmodly As Integer = -1
+        Dim lmodver As Integer = -1
         Dim tag As Tag
         Dim lmatch As Match
         ' tavailable and saveversions are parallel to hinfo. They are sorted together later to
         ' find the version with the latest timestamp.
         ReDim tavailable(hinfo.Length - 1)
         Dim saveversions(hinfo.Length - 1) As Integer
-        Dim isamb As Boolean
+        Dim ismodified As Boolean
         If hinfo.Length = 1 AndAlso File.Exists(prt.FullPath) = False Then Return -1
-        ga = System.TimeSpan.MaxValue
+        mingap = System.TimeSpan.MaxValue
         ' Keeps the history entry with the smallest non-negative gap to the write time. For
         ' example, with the file written at 10:05 and entries at 10:04 (version 7) and 09:00
         ' (version 6), the gaps are 1 and 65 minutes, so vsave becomes 7.
         For i As Integer = 0 To hinfo.Length - 1
             If Date.TryParse(hinfo(i).Time, texecut) AndAlso _versre.IsMatch(hinfo(i).Program) Then
-                fa = tsave.Subtract(texecut)
+                gap = tsave.Subtract(texecut)
                 ' A timestamp that falls in daylight saving time is shifted back by the year's DST
                 ' delta before the gap is computed. With a one-hour delta, 14:30 becomes 13:30.
                 If texecut.IsDaylightSavingTime Then
                     tdchange = TimeZone.CurrentTimeZone.GetDaylightChanges(texecut.Year).Delta
                     'execute date had DST, we have to adjust this, so DST is corectly considered.
                     texecut = texecut.Subtract(tdchange)
-                    fa = tsave.Subtract(texecut)
+                    gap = tsave.Subtract(texecut)
                 End If
-                If fa.TotalMinutes < 0 Then Continue For
+                If gap.TotalMinutes < 0 Then Continue For
                 tavailable(i) = texecut    'timestamp available
-                If fa < ga Then
-                    ga = fa
+                If gap < mingap Then
+                    mingap = gap
                     vsave = hinfo(i).Version  'lastest available version
                 End If
             Else
-                fa = System.TimeSpan.MaxValue
+                gap = System.TimeSpan.MaxValue
                 If Date.Compare(texecut, System.DateTime.MinValue) > 0 Then
                     tavailable(i) = texecut
                 Else
@@ -427,7 +427,7 @@ Public Class VersLib
             End If
             saveversions(i) = hinfo(i).Version
         Next
-        lmodly = -1
+        lmodver = -1
         tag = NXOpen.Tag.Null
         Try
             tag = prt.Tag
@@ -436,27 +436,27 @@ Public Class VersLib
         End Try
         If ufs IsNot Nothing AndAlso tag <> NXOpen.Tag.Null Then
             Try
-                ufs.Part.AskLastModifiedVersion(tag, lmodly)
+                ufs.Part.AskLastModifiedVersion(tag, lmodver)
             Catch ex As Exception
                 Write2Log(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & ex.Message & vbNewLine & "Error reading LastModifiedVersion", True)
             End Try
-            isamb = ufs.Part.IsModified(prt.Tag)
+            ismodified = ufs.Part.IsModified(prt.Tag)
             'adjusting the last modified version
-            If lmodly = hinfo(0).Version Then
+            If lmodver = hinfo(0).Version Then
                 ' A last-modified version equal to the first history entry's version is lowered by
                 ' one, but never below 1, so 5 becomes 4 and 1 stays 1.
-                lmodly = Math.Max(1, lmodly - 1)
+                lmodver = Math.Max(1, lmodver - 1)
             End If
         End If
         'trying to find the correct version from the part
         Dim lmversion, svnum, ivernum As Single
         lmversion = -1
-        If vsave > -1 AndAlso lmodly > -1 Then
+        If vsave > -1 AndAlso lmodver > -1 Then
             ' When the nearest save and the last change share a version, that save's program name
             ' decides the result directly.
-            If lmodly = vsave Then
+            If lmodver = vsave Then
                 'current object was saved after last change
-                ufver = lmodly
+                ufver = lmodver
                 lmversion = PartVersionFromHistoryEvent(Array.Find(hinfo, AddressOf GetVersion))
                 If lmversion > -1 Then
                     'a version could be evaluated with the correct program info, return
@@ -469,22 +469,22 @@ Public Class VersLib
             svnum = PartVersionFromHistoryEvent(Array.Find(hinfo, AddressOf GetVersion))
             'We are in a second save of a part without modification
 
-            If svnum > -1 AndAlso vsave > lmodly Then Return svnum
+            If svnum > -1 AndAlso vsave > lmodver Then Return svnum
             'from serial version number and modification version a single version could be evaluated with the correct program info, return it
-            ufver = lmodly
+            ufver = lmodver
             ivernum = PartVersionFromHistoryEvent(Array.Find(hinfo, AddressOf GetVersion))
             If ivernum = svnum Then Return ivernum
             Return Math.Max(ivernum, svnum)
         End If
-        'if lmodly = -1 we try now another method
+        'if lmodver = -1 we try now another method
         Array.Sort(tavailable, saveversions)
         ' Array.Sort sorted tavailable ascending and carried saveversions along, so the last
         ' element is the version with the latest timestamp.
         ufver = saveversions(saveversions.Length - 1)
-        Dim bpivent = Array.Find(hinfo, AddressOf GetVersion)
-        lmatch = _versre.Match(bpivent.Program)
+        Dim hevent = Array.Find(hinfo, AddressOf GetVersion)
+        lmatch = _versre.Match(hevent.Program)
         If lmatch.Success Then
-            lmversion = PartVersionFromHistoryEvent(bpivent)
+            lmversion = PartVersionFromHistoryEvent(hevent)
             'the oldest found HistoryEvent can also be successfully interpreted
             If lmversion > -1 Then
                 Return lmversion
