@@ -603,23 +603,23 @@ Public Class VersLib
                 End If
             End If
         End If
-        Dim lsaves As New List(Of String)
+        Dim lprogdirs As New List(Of String)
         Dim ldir As String
         ldir = Environment.GetEnvironmentVariable("ProgramFiles")
-        If ldir IsNot Nothing AndAlso Directory.Exists(ldir) Then lsaves.Add(ldir)
+        If ldir IsNot Nothing AndAlso Directory.Exists(ldir) Then lprogdirs.Add(ldir)
         ldir = Environment.GetEnvironmentVariable("ProgramW6432")
         ' ProgramFiles and ProgramW6432 can name the same folder, and the Contains check stops it
         ' from being scanned twice.
-        If ldir IsNot Nothing AndAlso Directory.Exists(ldir) AndAlso lsaves.Contains(ldir) = False Then lsaves.Add(ldir)
+        If ldir IsNot Nothing AndAlso Directory.Exists(ldir) AndAlso lprogdirs.Contains(ldir) = False Then lprogdirs.Add(ldir)
         ldir = Environment.GetEnvironmentVariable("ProgramFiles(x86)")
-        If ldir IsNot Nothing AndAlso Directory.Exists(ldir) AndAlso lsaves.Contains(ldir) = False Then lsaves.Add(ldir)
+        If ldir IsNot Nothing AndAlso Directory.Exists(ldir) AndAlso lprogdirs.Contains(ldir) = False Then lprogdirs.Add(ldir)
         Dim ugraf As String = "ugraf.exe"
         Dim sn, snx As String
         Dim dirs() As String
         Dim ndirs As List(Of KeyValuePair(Of String, String))
         'to keep the environments a little clean, we will not setup the environment var UGII_ROOT_DIR at this point
-        For i As Integer = 0 To lsaves.Count - 1
-            sn = Path.Combine(lsaves(i), "Siemens")
+        For i As Integer = 0 To lprogdirs.Count - 1
+            sn = Path.Combine(lprogdirs(i), "Siemens")
             If sn IsNot Nothing AndAlso Directory.Exists(sn) Then
                 dirs = Directory.GetDirectories(sn, "NX*")
                 ndirs = New List(Of KeyValuePair(Of String, String))
